@@ -23,6 +23,37 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
+    ''' Joins the control's events to their handlers, logs str_user on to this machine with the
+    ''' password Module1 has just set, and starts watching the connection
+    ''' </summary>
+    ''' <returns></returns>
+    Function RDPConnect()
+
+        sec = CType(AxMsRdpClient10NotSafeForScripting1.GetOcx(), MsRdpClient10NotSafeForScripting)
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnConnecting, AddressOf OnConnecting
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnLoginComplete, AddressOf Rdplogon
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnLogonError, AddressOf OnLogonError
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnDisconnected, AddressOf OnDisconn
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnFatalError, AddressOf OnFatal
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnWarning, AddressOf OnWarning
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnAuthenticationWarningDisplayed, AddressOf OnAuthWarn
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnAuthenticationWarningDismissed, AddressOf OnAuthWarnDismiss
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnIdleTimeoutNotification, AddressOf OnIdle
+        AddHandler AxMsRdpClient10NotSafeForScripting1.OnConfirmClose, AddressOf CloseDown
+
+        sec.Server = str_machine
+        sec.Domain = str_domain
+        sec.UserName = str_user
+        sec.AdvancedSettings9.ClearTextPassword = strpwd
+        sec.Connect()
+
+        monitorTask = RDPConnMonitor()
+
+        Return 0
+
+    End Function
+
+    ''' <summary>
     ''' Clearing both references and collecting lets the ActiveX control be released before the form
     ''' goes. Errors are swallowed so closing always proceeds.
     ''' </summary>
