@@ -268,20 +268,23 @@ Partial Public Class Form1
     ''' <returns></returns>
     Async Function RDPMonitor() As Task
 
-        ' The body runs on a thread-pool thread. Rdplogon stores the task without awaiting it, so
-        ' the logon handler returns at once.
+        ' The body runs on a thread-pool thread, so it hands each change to the labels and the form
+        ' to the window's thread. Rdplogon stores the task without awaiting it, so the logon handler
+        ' returns at once.
         Await Task.Run(Sub()
 
-                           ' Any exception from the control ends monitoring without logging or
-                           ' closing the form.
+                           ' Any exception ends monitoring: it is logged, and the form closes
+                           ' with the session marked for logoff.
                            Try
 
                                Dim sessmoncurrstate As Integer = sec.Connected
                                Logit("RDPMonnState: " & sessmoncurrstate.ToString)
                                Dim i As Integer = 0
 
-                               Label_State.ForeColor = Color.Green
-                               Label_State.Text = "Connected"
+                               BeginInvoke(New MethodInvoker(Sub()
+                                                                 Label_State.ForeColor = Color.Green
+                                                                 Label_State.Text = "Connected"
+                                                             End Sub))
 
                                ' Each pass sleeps one second, so i counts seconds. A timeout of 0
                                ' skips the loop. A negative one never equals i, so only a
@@ -295,7 +298,8 @@ Partial Public Class Form1
                                    i += 1
 
                                    '' @desc:  Updates the timeout field on the warmup form with the seconds remaining
-                                   Label_Timeout.Text = (CInt(RDPTimeout) - i).ToString
+                                   Dim remaining As String = (CInt(RDPTimeout) - i).ToString
+                                   BeginInvoke(New MethodInvoker(Sub() Label_Timeout.Text = remaining))
 
                                    ''@desc - Polls every 1 second
                                    Thread.Sleep(1000)
@@ -322,13 +326,17 @@ Partial Public Class Form1
                                ' Only reached with a live connection when the counter hit
                                ' RDPTimeout. endsession = 1 marks this close as a timeout.
                                If sessmoncurrstate <> 0 Then
-                                   Label_State.ForeColor = Color.Blue
+                                   BeginInvoke(New MethodInvoker(Sub() Label_State.ForeColor = Color.Blue))
                                    Logit("RDP Timeout exceeded: " & RDPTimeout)
                                    endsession = 1
-                                   Close()
+                                   BeginInvoke(New MethodInvoker(AddressOf Close))
                                End If
 
                            Catch ex As Exception
+
+                               Logit("RDP Monitor: " & ex.Message)
+                               endsession = 1
+                               BeginInvoke(New MethodInvoker(AddressOf Close))
 
                            End Try
 
@@ -355,7 +363,7 @@ Partial Public Class Form1
                                Logit("RDP ConnectingState: " & sessconncurrstate.ToString)
                                Dim i As Integer = 0
 
-                               Label_State.Text = "Connecting"
+                               BeginInvoke(New MethodInvoker(Sub() Label_State.Text = "Connecting"))
 
                                ' Polls every 2 seconds for at most 10 passes, about 20 seconds,
                                ' until Connected reads 1.
@@ -363,7 +371,7 @@ Partial Public Class Form1
                                    sessconncurrstate = sec.Connected
                                    Logit("Session state: " & sessconncurrstate.ToString & "." & CStr(i))
                                    i += 1
-                                   Label_Timeout.Text = "999"
+                                   BeginInvoke(New MethodInvoker(Sub() Label_Timeout.Text = "999"))
                                    Thread.Sleep(2000)
                                Loop
 

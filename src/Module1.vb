@@ -182,12 +182,14 @@ Module Module1
                 Logit("UpdateLocalUser: Successfully updated local user account for RDP Logon: " & str_user)
             Else
                 Logit("UpdateLocalUser: Failed to update local user account for RDP Logon: " & str_user & " - Abort RDP Logon sequence")
+                StartStoppedAgents()
                 Console.Write("Processing complete")
                 Logit("VDIWarmUp processing complete")
                 Exit Sub
             End If
         Catch ex As Exception
             Logit("Create VDIWarmUp error: " & ex.Message)
+            StartStoppedAgents()
             Console.Write("Processing complete")
             Logit("VDIWarmUp processing complete")
             Exit Sub
@@ -206,6 +208,7 @@ Module Module1
                     Logit("Successfully updated VDIWarmUpConfig Scheduled Task")
                 Else
                     Logit("Failed to update VDIWarmUpConfig Scheduled Task")
+                    StartStoppedAgents()
                     Console.Write("Processing complete")
                     Logit("VDIWarmUp processing complete")
                     Exit Sub
@@ -220,6 +223,7 @@ Module Module1
                 Logit("Successfully updated VDIWarmUp Scheduled Task")
             Else
                 Logit("Failed to update VDIWarmUp Scheduled Task")
+                StartStoppedAgents()
                 Console.Write("Processing complete")
                 Logit("VDIWarmUp processing complete")
                 Exit Sub
@@ -227,6 +231,7 @@ Module Module1
 
         Catch ex As Exception
             Logit("Update Scheduled Task error: " & ex.Message)
+            StartStoppedAgents()
             Console.Write("Processing complete")
             Logit("VDIWarmUp processing complete")
 
@@ -235,11 +240,12 @@ Module Module1
 
         'Proceed with RDP login only if new Active Directory device and Waitonad selected or if waitonaad not selected
         If argret = "launch" Then
-            ' The join checks come after the account and tasks are updated. An exit here also
-            ' skips the agent restart further down, so agents stopped above stay disabled.
+            ' The join checks come after the account and tasks are updated. An exit here skips
+            ' the logon, but starts again the agents stopped above.
             If WaitOnAD = "1" Then
                 If Not CheckADJoined() Then
                     Logit("Device is not AD Joined. Exit")
+                    StartStoppedAgents()
                     Exit Sub
                 End If
             End If
@@ -248,6 +254,7 @@ Module Module1
             If WaitOnEntra = "1" Then
                 If Not CheckEntraJoined() Then
                     Logit("Device is not Entra Joined. Exit")
+                    StartStoppedAgents()
                     Exit Sub
                 End If
             End If
@@ -310,6 +317,27 @@ Module Module1
         End Try
         Console.Write("Processing complete")
         Logit("VDIWarmUp processing complete")
+    End Sub
+
+    ''' <summary>
+    ''' A launch run that ends before the logon starts again the agents it stopped, as its end does.
+    ''' </summary>
+    Private Sub StartStoppedAgents()
+        If argret = "launch" Then
+            If StartAVDAgent = "1" Then
+                Try
+                    StartRDAgentbootLoader()
+                Catch ex As Exception
+                End Try
+            End If
+
+            If StartCitrix = "1" Then
+                Try
+                    StartCitrixBroker()
+                Catch ex As Exception
+                End Try
+            End If
+        End If
     End Sub
 
     ''' <summary>

@@ -43,7 +43,7 @@ Public Class AgentsTests
     End Sub
 
     <Fact>
-    Public Sub WaitOnADOnAWorkgroupMachineExitsWithTheAgentsDisabled()
+    Public Sub WaitOnADOnAWorkgroupMachineExitsAndStartsTheAgentsAgain()
         Using machine As New Machine()
             InstallAgents(machine)
             machine.SetKey(Machine.Settings, "StartAVDAgent", "1", "StartCitrix", "1", "WaitOnAD", "1")
@@ -53,8 +53,8 @@ Public Class AgentsTests
             Assert.Contains("Device is not AD Joined. Exit", log)
             Assert.DoesNotContain("Connecting State", log)
             For Each agent As String In {"RDAgentBootLoader", "BrokerAgent"}
-                Assert.Equal("4", machine.Value(Services & agent, "Start"))
-                Assert.Equal("Stopped", machine.Value(Services & agent, "Status"))
+                Assert.Equal("2", machine.Value(Services & agent, "Start"))
+                Assert.Equal("Running", machine.Value(Services & agent, "Status"))
             Next
         End Using
     End Sub
