@@ -32,7 +32,7 @@ Module Module1
     ''' This is replaced from the current directory in Main before any task is built. The delete
     ''' path never uses it.
     ''' </summary>
-    Private taskcomm As String = Chr(34) + "C:\Program Files\Quavavex\VDIWarmUp\VDIWarmUp.exe" + Chr(34)
+    Private taskcomm As String = ControlChars.Quote + "C:\Program Files\Quavavex\VDIWarmUp\VDIWarmUp.exe" + ControlChars.Quote
     Private argret As String
     Private WaitOnAD As String = "0"
     Private WaitOnEntra As String = "0"
@@ -62,8 +62,8 @@ Module Module1
             'Continue as normal
         Else
             ' This branch also runs when there are no arguments, since argret is then Nothing.
-            Console.WriteLine("No command line argument specified" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Arguments:" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/config - Configure VDIWarmUp User and Task" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/launch - Run VDIWarmUp" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/test - Test VDIWarmUp" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/delete - Delete VDIWarmUp and Scheduled Tasks")
-            Logit("No command line argument specified" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Arguments:" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/config - Configure VDIWarmUp User and Task" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/launch - Run VDIWarmUp" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/test - Test VDIWarmUp" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "/delete - Delete VDIWarmUp and Scheduled Tasks")
+            Console.WriteLine("No command line argument specified" & vbCrLf & vbCrLf & "Arguments:" & vbCrLf & vbCrLf & "/config - Configure VDIWarmUp User and Task" & vbCrLf & vbCrLf & "/launch - Run VDIWarmUp" & vbCrLf & vbCrLf & "/test - Test VDIWarmUp" & vbCrLf & vbCrLf & "/delete - Delete VDIWarmUp and Scheduled Tasks")
+            Logit("No command line argument specified" & vbCrLf & vbCrLf & "Arguments:" & vbCrLf & vbCrLf & "/config - Configure VDIWarmUp User and Task" & vbCrLf & vbCrLf & "/launch - Run VDIWarmUp" & vbCrLf & vbCrLf & "/test - Test VDIWarmUp" & vbCrLf & vbCrLf & "/delete - Delete VDIWarmUp and Scheduled Tasks")
             Exit Sub
         End If
 
@@ -89,7 +89,7 @@ Module Module1
         taskdir = System.IO.Directory.GetCurrentDirectory()
         ' Both tasks point at VDIWarmUp.exe in the working directory of this run, wrapped in
         ' quotes. Only newly created tasks take this path.
-        taskcomm = Chr(34) & taskdir & Chr(92) & "VDIWarmUp.exe" & Chr(34)
+        taskcomm = ControlChars.Quote & taskdir & "\VDIWarmUp.exe" & ControlChars.Quote
 
         Logit("Disable OOBE and Enable AutoEndTasks")
         'Disable OOBE to bypass oobe screen after profile reset
@@ -386,10 +386,10 @@ Module Module1
                     ' Nothing and throws into the Catch.
                     If (strten.Length > 10) Then
                         strregroot = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\CloudDomainJoin\TenantInfo\" & strten, False)
-                        Logit("TenantID2 " & strregroot.ToString.Split(Chr(92)).Last)
+                        Logit("TenantID2 " & strregroot.ToString.Split("\"c).Last)
                         ' The tenant is confirmed only if a TenantInfo subkey with the same ID
                         ' opens. If it is missing, strregroot is Nothing and the Catch handles it.
-                        If (strregroot.ToString.Split(Chr(92)).Last = strten) Then
+                        If (strregroot.ToString.Split("\"c).Last = strten) Then
                             Logit("Device is Entra Joined. TenantID: " & strten)
                             Return True
                         Else
