@@ -14,7 +14,7 @@ Partial Public Class Form1
     ''' <param name="e"></param>
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Label_VM.Text = Environment.MachineName.ToString
+        Label_VM.Text = Environment.MachineName
         Label_State.Text = "Starting"
         ' Shows the full timeout until RDPMonitor starts counting down.
         Label_Timeout.Text = RDPTimeout.ToString
@@ -101,8 +101,7 @@ Partial Public Class Form1
         Label_State.ForeColor = Color.Green
         Label_State.Text = "Logged On"
 
-        Dim currstate As Integer = sec.Connected
-        Logit("Logon State: " & currstate.ToString)
+        Logit("Logon State: " & sec.Connected.ToString)
 
         Logit("RDPConn: " & str_domain & "\" & str_user & " successfully logged on")
 
@@ -126,7 +125,7 @@ Partial Public Class Form1
 
         ' ListUsers receives this machine's name with the stored domain and user. Its return code
         ' is logged either way.
-        status = EnumerateRDUsers.Program.ListUsers(Environment.MachineName.ToString, str_domain, str_user)
+        status = EnumerateRDUsers.Program.ListUsers(Environment.MachineName, str_domain, str_user)
 
         If status <> 0 Then
             Logit("RDPConn: Successfully logged off " & str_domain & "\" & str_user & " Return Code: " & status)
@@ -234,8 +233,7 @@ Partial Public Class Form1
     ''' <returns></returns>
     Function OnConnecting()
 
-        Dim currstate As Integer = sec.Connected
-        Logit("Connecting State: " & currstate.ToString)
+        Logit("Connecting State: " & sec.Connected.ToString)
         Label_State.ForeColor = Color.Orange
         Label_State.Text = "Connecting"
         ' 999 is shown while connecting because no countdown runs until logon.
@@ -294,7 +292,7 @@ Partial Public Class Form1
                                    ''@desc polls the connection until an error occurs, a disconnect or an exit occurs
 
                                    sessmoncurrstate = sec.Connected
-                                   Logit("Session state: " & sessmoncurrstate.ToString & "." & CStr(i))
+                                   Logit("Session state: " & sessmoncurrstate.ToString & "." & i)
                                    i += 1
 
                                    '' @desc:  Updates the timeout field on the warmup form with the seconds remaining
@@ -369,7 +367,7 @@ Partial Public Class Form1
                                ' until Connected reads 1.
                                Do Until sessconncurrstate = 1 Or i = 10
                                    sessconncurrstate = sec.Connected
-                                   Logit("Session state: " & sessconncurrstate.ToString & "." & CStr(i))
+                                   Logit("Session state: " & sessconncurrstate.ToString & "." & i)
                                    i += 1
                                    BeginInvoke(New MethodInvoker(Sub() Label_Timeout.Text = "999"))
                                    Thread.Sleep(2000)

@@ -11,8 +11,8 @@ Module Module1
     ''' str_domain holds the machine name too, because the warm-up account is local. It is the
     ''' "domain" passed to the session logoff.
     ''' </summary>
-    Public str_machine As String = System.Environment.MachineName.ToString
-    Public str_domain = System.Environment.MachineName.ToString
+    Public str_machine As String = System.Environment.MachineName
+    Public str_domain = System.Environment.MachineName
     Public str_user = "VDIWarmUp"
     ''' <summary>
     ''' This starting value is replaced by the registry read in Main, which defaults to "120".
@@ -53,7 +53,7 @@ Module Module1
         ' Only the last argument is kept. Slashes are stripped and case is lowered, so "/Launch"
         ' and "launch" both give "launch".
         For Each strs In My.Application.CommandLineArgs
-            argret = LCase(strs.ToString).Replace("/", "")
+            argret = LCase(strs).Replace("/", "")
         Next
         Logit("VDIWarmUp Command Line: " & argret)
 
@@ -349,7 +349,7 @@ Module Module1
             Dim comp As ManagementObjectSearcher = New ManagementObjectSearcher("SELECT PartOfDomain, Domain FROM Win32_ComputerSystem")
             For Each item As ManagementBaseObject In comp.Get()
                 ' The boolean PartOfDomain property is compared through its string form "True".
-                If item.Item("PartofDomain").ToString = "True" Then
+                If item.Item("PartOfDomain").ToString = "True" Then
                     Logit("Device is joined to the " & item.Item("Domain").ToString & " Active Directory Domain")
                     Return True
                 Else
@@ -721,7 +721,7 @@ Module Module1
     Public Function StartRDAgentbootLoader()
         Dim ServiceController As ServiceController = Nothing
         Try
-            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='" + "RDAgentBootLoader" + "'")
+            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='RDAgentBootLoader'")
 
 
             ' Obtain in-parameters for the method
@@ -783,7 +783,7 @@ Module Module1
         Try
             ' The service is disabled before it is stopped, so it cannot be started again until
             ' StartRDAgentbootLoader restores Automatic.
-            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='" + "RDAgentBootLoader" + "'")
+            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='RDAgentBootLoader'")
             ' Obtain in-parameters for the method
             Dim outParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
             ' Add the input parameters.
@@ -839,7 +839,7 @@ Module Module1
     Public Function StartCitrixBroker()
         Dim ServiceController As ServiceController = Nothing
         Try
-            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='" + "BrokerAgent" + "'")
+            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='BrokerAgent'")
 
 
             ' Obtain in-parameters for the method
@@ -896,7 +896,7 @@ Module Module1
     ''' </summary>
     Public Function StopCitrixBroker()
         Try
-            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='" + "BrokerAgent" + "'")
+            Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='BrokerAgent'")
 
 
             ' Obtain in-parameters for the method
@@ -964,7 +964,7 @@ Module Module1
         Try
             ' A non-zero return is treated as a successful logoff and zero as failure. Any
             ' exception is ignored.
-            intRet = EnumerateRDUsers.Program.ListUsers(System.Environment.MachineName.ToString, str_domain, str_user)
+            intRet = EnumerateRDUsers.Program.ListUsers(System.Environment.MachineName, str_domain, str_user)
             If intRet <> 0 Then
                 Logit("RDPConn: Successfully logged off " & str_domain & "\" & str_user & " Return Code: " & intRet)
             Else
