@@ -2,7 +2,7 @@ Imports System.Threading
 Imports MSTSCLib
 Partial Public Class Form1
 
-    Private sec As MSTSCLib.MsRdpClient10NotSafeForScripting
+    Private rdpClient As MSTSCLib.MsRdpClient10NotSafeForScripting
     Dim status As Integer = 0
     Dim monitorTask As Task
 
@@ -29,7 +29,7 @@ Partial Public Class Form1
     ''' <returns></returns>
     Function RDPConnect()
 
-        sec = CType(AxMsRdpClient10NotSafeForScripting1.GetOcx(), MsRdpClient10NotSafeForScripting)
+        rdpClient = CType(AxMsRdpClient10NotSafeForScripting1.GetOcx(), MsRdpClient10NotSafeForScripting)
         AddHandler AxMsRdpClient10NotSafeForScripting1.OnConnecting, AddressOf OnConnecting
         AddHandler AxMsRdpClient10NotSafeForScripting1.OnLoginComplete, AddressOf Rdplogon
         AddHandler AxMsRdpClient10NotSafeForScripting1.OnLogonError, AddressOf OnLogonError
@@ -41,11 +41,11 @@ Partial Public Class Form1
         AddHandler AxMsRdpClient10NotSafeForScripting1.OnIdleTimeoutNotification, AddressOf OnIdle
         AddHandler AxMsRdpClient10NotSafeForScripting1.OnConfirmClose, AddressOf CloseDown
 
-        sec.Server = str_machine
-        sec.Domain = str_domain
-        sec.UserName = str_user
-        sec.AdvancedSettings9.ClearTextPassword = strpwd
-        sec.Connect()
+        rdpClient.Server = str_machine
+        rdpClient.Domain = str_domain
+        rdpClient.UserName = str_user
+        rdpClient.AdvancedSettings9.ClearTextPassword = strpwd
+        rdpClient.Connect()
 
         monitorTask = RDPConnMonitor()
 
@@ -60,7 +60,7 @@ Partial Public Class Form1
     Private Sub Form1_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
         Try
-            sec = Nothing
+            rdpClient = Nothing
             AxMsRdpClient10NotSafeForScripting1 = Nothing
             GC.Collect()
         Catch ex As Exception
@@ -80,7 +80,7 @@ Partial Public Class Form1
     ''' <returns></returns>
     Function OnLogonError()
 
-        Logit("logon Error: " & sec.Connected.ToString & " " & sec.ConnectedStatusText.ToString)
+        Logit("logon Error: " & rdpClient.Connected.ToString & " " & rdpClient.ConnectedStatusText.ToString)
 
     End Function
 
@@ -101,7 +101,7 @@ Partial Public Class Form1
         Label_State.ForeColor = Color.Green
         Label_State.Text = "Logged On"
 
-        Logit("Logon State: " & sec.Connected.ToString)
+        Logit("Logon State: " & rdpClient.Connected.ToString)
 
         Logit("RDPConn: " & str_domain & "\" & str_user & " successfully logged on")
 
@@ -153,19 +153,19 @@ Partial Public Class Form1
 
         Logit("RDPConn: Attempting to Log off " & str_domain & "\" & str_user)
 
-        Logit("Disconnect reason: " & sec.ExtendedDisconnectReason.ToString)
+        Logit("Disconnect reason: " & rdpClient.ExtendedDisconnectReason.ToString)
         Label_State.ForeColor = Color.Red
         Label_State.Text = "Logging Off"
 
-        Dim i As Short = sec.Connected
+        Dim i As Short = rdpClient.Connected
 
-        Logit("Disconnecting State: " & sec.Connected.ToString)
+        Logit("Disconnecting State: " & rdpClient.Connected.ToString)
 
         ' Close is reached only once Connected reads 0. The loop has no count limit and blocks the
         ' calling thread while it waits.
         Do Until i = 0
-            i = sec.Connected
-            Logit("Disconnecting State: " & sec.Connected.ToString)
+            i = rdpClient.Connected
+            Logit("Disconnecting State: " & rdpClient.Connected.ToString)
             Thread.Sleep(1000)
         Loop
 
@@ -233,7 +233,7 @@ Partial Public Class Form1
     ''' <returns></returns>
     Function OnConnecting()
 
-        Logit("Connecting State: " & sec.Connected.ToString)
+        Logit("Connecting State: " & rdpClient.Connected.ToString)
         Label_State.ForeColor = Color.Orange
         Label_State.Text = "Connecting"
         ' 999 is shown while connecting because no countdown runs until logon.
@@ -275,7 +275,7 @@ Partial Public Class Form1
                            ' with the session marked for logoff.
                            Try
 
-                               Dim sessmoncurrstate As Integer = sec.Connected
+                               Dim sessmoncurrstate As Integer = rdpClient.Connected
                                Logit("RDPMonnState: " & sessmoncurrstate.ToString)
                                Dim i As Integer = 0
 
@@ -291,7 +291,7 @@ Partial Public Class Form1
 
                                    ''@desc polls the connection until an error occurs, a disconnect or an exit occurs
 
-                                   sessmoncurrstate = sec.Connected
+                                   sessmoncurrstate = rdpClient.Connected
                                    Logit("Session state: " & sessmoncurrstate.ToString & "." & i)
                                    i += 1
 
@@ -305,19 +305,19 @@ Partial Public Class Form1
                                    ''@desc - This attempts to wake up the VM display after 30 seconds by sending a remote action to the VM.
                                    If i = 30 Then
                                        Try
-                                           sec.SendRemoteAction(RemoteSessionActionType.RemoteSessionActionSnap)
+                                           rdpClient.SendRemoteAction(RemoteSessionActionType.RemoteSessionActionSnap)
                                        Catch ex As Exception
                                        End Try
                                    End If
 
                                    If i = 40 Then
                                        Try
-                                           sec.SendRemoteAction(RemoteSessionActionType.RemoteSessionActionSnap)
+                                           rdpClient.SendRemoteAction(RemoteSessionActionType.RemoteSessionActionSnap)
                                        Catch ex As Exception
                                        End Try
                                    End If
 
-                                   sessmoncurrstate = sec.Connected
+                                   sessmoncurrstate = rdpClient.Connected
 
                                Loop
 
@@ -356,7 +356,7 @@ Partial Public Class Form1
 
                            Try
 
-                               sessconncurrstate = sec.Connected
+                               sessconncurrstate = rdpClient.Connected
                                ''@desc - As above
                                Logit("RDP ConnectingState: " & sessconncurrstate.ToString)
                                Dim i As Integer = 0
@@ -366,7 +366,7 @@ Partial Public Class Form1
                                ' Polls every 2 seconds for at most 10 passes, about 20 seconds,
                                ' until Connected reads 1.
                                Do Until sessconncurrstate = 1 Or i = 10
-                                   sessconncurrstate = sec.Connected
+                                   sessconncurrstate = rdpClient.Connected
                                    Logit("Session state: " & sessconncurrstate.ToString & "." & i)
                                    i += 1
                                    BeginInvoke(New MethodInvoker(Sub() Label_Timeout.Text = "999"))
@@ -384,7 +384,7 @@ Partial Public Class Form1
                            If sessconncurrstate = 2 Then
                                Logit("RDP Connecting Timeout exceeded: " & RDPTimeout)
                                endsession = 1
-                               sec.RequestClose()
+                               rdpClient.RequestClose()
                            End If
 
                        End Sub)
