@@ -45,7 +45,7 @@ Module Module1
 
     Sub Main()
 
-        Logfile() 'Open log file 
+        LogFile() 'Open log file 
         Logit("VDIWarmUp Starting")
 
         'Read command line args
@@ -70,7 +70,7 @@ Module Module1
         'If delete specified in command line flags - delete user and tasks and exit
         If argret = "delete" Then
             Try
-                Deletetasks()
+                DeleteTasks()
             Catch ex As Exception
                 Logit("Delete Tasks Error: " & ex.Message)
             End Try
@@ -160,7 +160,7 @@ Module Module1
             'If Start AVD Agent setting is selected, stop RDAgentBootLoader
             If StartAVDAgent = "1" Then
                 Try
-                    Stoprdagentbootloader()
+                    StopRDAgentBootLoader()
                 Catch ex As Exception
                 End Try
             End If
@@ -283,7 +283,7 @@ Module Module1
             'If StartAVDAgent is selected start RDAgentBootLoader Service. This will trigger the Screens to be locked.
             If StartAVDAgent = "1" Then
                 Try
-                    StartRDAgentbootLoader()
+                    StartRDAgentBootLoader()
                 Catch ex As Exception
                 End Try
             End If
@@ -298,7 +298,7 @@ Module Module1
             'If DeleteVDIWarmUp=1 delete VDIWarmUp user and all scheduled tasks
             If DeleteVDIWarmUp = "1" Then
                 Try
-                    Deletetasks()
+                    DeleteTasks()
                 Catch ex As Exception
                     Logit("Delete Tasks Error: " & ex.Message)
                 End Try
@@ -326,7 +326,7 @@ Module Module1
         If argret = "launch" Then
             If StartAVDAgent = "1" Then
                 Try
-                    StartRDAgentbootLoader()
+                    StartRDAgentBootLoader()
                 Catch ex As Exception
                 End Try
             End If
@@ -346,8 +346,8 @@ Module Module1
     ''' </summary>
     Public Function CheckADJoined()
         Try
-            Dim comp As ManagementObjectSearcher = New ManagementObjectSearcher("SELECT PartOfDomain, Domain FROM Win32_ComputerSystem")
-            For Each item As ManagementBaseObject In comp.Get()
+            Dim searcher As ManagementObjectSearcher = New ManagementObjectSearcher("SELECT PartOfDomain, Domain FROM Win32_ComputerSystem")
+            For Each item As ManagementBaseObject In searcher.Get()
                 ' The boolean PartOfDomain property is compared through its string form "True".
                 If item.Item("PartOfDomain").ToString = "True" Then
                     Logit("Device is joined to the " & item.Item("Domain").ToString & " Active Directory Domain")
@@ -370,8 +370,8 @@ Module Module1
     ''' </summary>
     Public Function CheckEntraJoined()
         Dim strentrakey As String = "HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Control\CloudDomainJoin\JoinInfo"
-        Dim strten As String
-        Dim strregroot As Object
+        Dim strtenantid As String
+        Dim tenantkey As Object
         Dim strkeys As Array
         Try
             Dim regkey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\CloudDomainJoin\JoinInfo", False)
@@ -380,17 +380,17 @@ Module Module1
             If (regkey.ToString.Length > 10) Then
                 strkeys = regkey.GetSubKeyNames
                 For Each key As Object In strkeys
-                    strten = My.Computer.Registry.GetValue(strentrakey & "\" & key, "TenantID", Nothing)
-                    Logit("TenantID1: " & strten)
+                    strtenantid = My.Computer.Registry.GetValue(strentrakey & "\" & key, "TenantID", Nothing)
+                    Logit("TenantID1: " & strtenantid)
                     ' Empty or short TenantID values count as not joined. A missing value is
                     ' Nothing and throws into the Catch.
-                    If (strten.Length > 10) Then
-                        strregroot = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\CloudDomainJoin\TenantInfo\" & strten, False)
-                        Logit("TenantID2 " & strregroot.ToString.Split("\"c).Last)
+                    If (strtenantid.Length > 10) Then
+                        tenantkey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\CloudDomainJoin\TenantInfo\" & strtenantid, False)
+                        Logit("TenantID2 " & tenantkey.ToString.Split("\"c).Last)
                         ' The tenant is confirmed only if a TenantInfo subkey with the same ID
-                        ' opens. If it is missing, strregroot is Nothing and the Catch handles it.
-                        If (strregroot.ToString.Split("\"c).Last = strten) Then
-                            Logit("Device is Entra Joined. TenantID: " & strten)
+                        ' opens. If it is missing, tenantkey is Nothing and the Catch handles it.
+                        If (tenantkey.ToString.Split("\"c).Last = strtenantid) Then
+                            Logit("Device is Entra Joined. TenantID: " & strtenantid)
                             Return True
                         Else
                             Logit("Device is NOT Entra Joined. Exit1")
@@ -430,10 +430,10 @@ Module Module1
         Dim arrcapchar() As Char = "ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToCharArray()
         ' "_" appears twice, so it is drawn twice as often as the other specials.
         Dim arrspec() As Char = "_!#$%&?@_~|(){}^".ToCharArray()
-        Dim rndom As New System.Security.Cryptography.RNGCryptoServiceProvider()
-        Dim rndonom As Integer
+        Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
+        Dim charIndex As Integer
+        Dim objcomputer As Object
         Dim objuser As Object
-        Dim objresult As Object
         Dim i As Integer
 
         'Create password
@@ -444,16 +444,16 @@ Module Module1
             For i = 0 To 4
                 ' With an upper bound of 25 the index is 0–24. Likewise 9 gives 0–8 and 15 gives
                 ' 0–14.
-                rndonom = SecureNext(rndom, 0, 25)
+                charIndex = SecureNext(rng, 0, 25)
                 ' strpwd is appended to, not reset. This relies on one call per process, starting
                 ' from the empty module value.
-                strpwd = strpwd & arrChar(rndonom)
-                rndonom = SecureNext(rndom, 0, 25)
-                strpwd = strpwd & arrcapchar(rndonom)
-                rndonom = SecureNext(rndom, 0, 9)
-                strpwd = strpwd & arrnum(rndonom)
-                rndonom = SecureNext(rndom, 0, 15)
-                strpwd = strpwd & arrspec(rndonom)
+                strpwd = strpwd & arrChar(charIndex)
+                charIndex = SecureNext(rng, 0, 25)
+                strpwd = strpwd & arrcapchar(charIndex)
+                charIndex = SecureNext(rng, 0, 9)
+                strpwd = strpwd & arrnum(charIndex)
+                charIndex = SecureNext(rng, 0, 15)
+                strpwd = strpwd & arrspec(charIndex)
             Next
         Catch ex As Exception
             Logit(ex.Message)
@@ -464,8 +464,8 @@ Module Module1
         Try
             ' The WinNT ADSI lookup throws when the user does not exist. That exception is how
             ' absence is detected.
-            objuser = GetObject("WinNT://localhost")
-            objresult = objuser.GetObject("user", str_user)
+            objcomputer = GetObject("WinNT://localhost")
+            objuser = objcomputer.GetObject("user", str_user)
             strUserExists = "True"
             Logit("VDIWarmUp exists")
         Catch ex As Exception
@@ -479,29 +479,29 @@ Module Module1
                 If strUserExists = "False" Then
                     ' A new account is created only when the lookup failed. Otherwise the existing
                     ' object is updated in place.
-                    objresult = objuser.Create("user", str_user)
+                    objuser = objcomputer.Create("user", str_user)
                 End If
 
                 'Set password and related settings
-                objresult.SetPassword(strpwd)
-                objresult.Put("Description", "VDIWarmUp User. Updated: " + DateTime.Now.ToString)
+                objuser.SetPassword(strpwd)
+                objuser.Put("Description", "VDIWarmUp User. Updated: " + DateTime.Now.ToString)
                 Logit("Runscript: " & str_runscript)
                 If str_runscript = "1" Then
-                    objresult.Put("LoginScript", "VDIWarmUp.cmd")
+                    objuser.Put("LoginScript", "VDIWarmUp.cmd")
                 Else
                     ' An empty LoginScript clears a script left by an earlier run with
                     ' RunScript=1.
-                    objresult.Put("LoginScript", "")
+                    objuser.Put("LoginScript", "")
                 End If
 
                 ' The account and password are committed first. The flags are then read back and
                 ' OR-ed, so the other UserFlags bits are kept.
-                objresult.SetInfo()
+                objuser.SetInfo()
                 Const ADS_UF_DONT_EXPIRE_PASSWD = &H10000
                 ' Set the "password never expires" option.
-                objresult.Put("UserFlags", objresult.Get("UserFlags") Or _
+                objuser.Put("UserFlags", objuser.Get("UserFlags") Or _
                     ADS_UF_DONT_EXPIRE_PASSWD)
-                objresult.setinfo()
+                objuser.setinfo()
                 Logit("UpdateLocalUser: Local User: " & str_user & " updated successfully")
             Catch ex As Exception
                 Logit("UpdateLocalUser: Password Error: " & ex.Message)
@@ -537,11 +537,11 @@ Module Module1
     ''' </summary>
     Public Function DeleteUser()
         Dim strUserExists = "False"
+        Dim objcomputer As Object
         Dim objuser As Object
-        Dim objresult As Object
         Try
-            objuser = GetObject("WinNT://localhost")
-            objresult = objuser.GetObject("user", str_user)
+            objcomputer = GetObject("WinNT://localhost")
+            objuser = objcomputer.GetObject("user", str_user)
             strUserExists = "True"
         Catch ex As Exception
             strUserExists = "False"
@@ -551,7 +551,7 @@ Module Module1
         Try
             If strUserExists = "True" Then
                 Logit("VDIWarmUp exists - attempt delete")
-                objresult = objuser.Delete("user", str_user)
+                objcomputer.Delete("user", str_user)
                 Logit("VDIWarmUp deleted")
             Else
                 Logit("VDIWarmUp does not exist")
@@ -675,7 +675,7 @@ Module Module1
     ''' The boot task is removed first, then the logon task. A failure on one does not stop removal
     ''' of the other. It always returns True.
     ''' </summary>
-    Public Function Deletetasks()
+    Public Function DeleteTasks()
 
         Dim schedName As String = "VDIWarmUpConfig"
         Try
@@ -718,7 +718,7 @@ Module Module1
     ''' <summary>
     ''' The start mode is set back to Automatic first, because a Disabled service cannot be started.
     ''' </summary>
-    Public Function StartRDAgentbootLoader()
+    Public Function StartRDAgentBootLoader()
         Dim ServiceController As ServiceController = Nothing
         Try
             Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='RDAgentBootLoader'")
@@ -726,16 +726,16 @@ Module Module1
 
             ' Obtain in-parameters for the method
 
-            Dim outParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
+            Dim inParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
 
             ' Add the input parameters.
 
-            outParams("StartMode") = "Automatic"
+            inParams("StartMode") = "Automatic"
 
 
             ' Execute the method and obtain the return values.
 
-            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", outParams, Nothing).Item("returnValue"))
+            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", inParams, Nothing).Item("returnValue"))
 
 
             ' Handle errors
@@ -779,17 +779,17 @@ Module Module1
         Return True
     End Function
 
-    Public Function Stoprdagentbootloader()
+    Public Function StopRDAgentBootLoader()
         Try
             ' The service is disabled before it is stopped, so it cannot be started again until
-            ' StartRDAgentbootLoader restores Automatic.
+            ' StartRDAgentBootLoader restores Automatic.
             Dim ServiceObj As ManagementObject = New ManagementObject("\\.\root\cimv2:Win32_Service.Name='RDAgentBootLoader'")
             ' Obtain in-parameters for the method
-            Dim outParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
+            Dim inParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
             ' Add the input parameters.
-            outParams("StartMode") = "Disabled"
+            inParams("StartMode") = "Disabled"
             ' Execute the method and obtain the return values.
-            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", outParams, Nothing).Item("returnValue"))
+            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", inParams, Nothing).Item("returnValue"))
             Logit("Disabled RDAgentBootLoader Service")
             ' Handle errors
             If Not ReturnValue = 0 Then
@@ -833,7 +833,7 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' This matches StartRDAgentbootLoader for the BrokerAgent service: set Automatic, start if
+    ''' This matches StartRDAgentBootLoader for the BrokerAgent service: set Automatic, start if
     ''' stopped, then wait 5 seconds.
     ''' </summary>
     Public Function StartCitrixBroker()
@@ -844,16 +844,16 @@ Module Module1
 
             ' Obtain in-parameters for the method
 
-            Dim outParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
+            Dim inParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
 
             ' Add the input parameters.
 
-            outParams("StartMode") = "Automatic"
+            inParams("StartMode") = "Automatic"
 
 
             ' Execute the method and obtain the return values.
 
-            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", outParams, Nothing).Item("returnValue"))
+            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", inParams, Nothing).Item("returnValue"))
 
 
             ' Handle errors
@@ -891,7 +891,7 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' This matches Stoprdagentbootloader for BrokerAgent: disable, stop, then poll for up to 120
+    ''' This matches StopRDAgentBootLoader for BrokerAgent: disable, stop, then poll for up to 120
     ''' seconds.
     ''' </summary>
     Public Function StopCitrixBroker()
@@ -901,16 +901,16 @@ Module Module1
 
             ' Obtain in-parameters for the method
 
-            Dim outParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
+            Dim inParams As ManagementBaseObject = ServiceObj.GetMethodParameters("ChangeStartMode")
 
             ' Add the input parameters.
 
-            outParams("StartMode") = "Disabled"
+            inParams("StartMode") = "Disabled"
 
 
             ' Execute the method and obtain the return values.
 
-            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", outParams, Nothing).Item("returnValue"))
+            Dim ReturnValue As Integer = Convert.ToInt32(ServiceObj.InvokeMethod("ChangeStartMode", inParams, Nothing).Item("returnValue"))
             Logit("Disabled Citrix Broker Service")
 
 
@@ -1010,11 +1010,11 @@ Module Module1
     Public Sub Logit(ByVal msg As String)
         'Write to logfile
         Try
-            Dim file2 As IO.FileStream = New IO.FileStream(str_logfile, System.IO.FileMode.Append, IO.FileAccess.Write)
-            Dim writer2 As New IO.StreamWriter(file2)
-            writer2.Write("Date/Time: " & DateTime.Now.ToString() & " --- " & msg & vbNewLine)
-            writer2.Close()
-            file2.Close()
+            Dim logStream As IO.FileStream = New IO.FileStream(str_logfile, System.IO.FileMode.Append, IO.FileAccess.Write)
+            Dim logWriter As New IO.StreamWriter(logStream)
+            logWriter.Write("Date/Time: " & DateTime.Now.ToString() & " --- " & msg & vbNewLine)
+            logWriter.Close()
+            logStream.Close()
         Catch
         End Try
     End Sub
